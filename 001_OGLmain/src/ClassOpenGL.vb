@@ -491,8 +491,8 @@ Public Class ClassOpenGL
         GL.Enable(EnableCap.Blend)
 
         ' 各光源の色のブレンド方法を指定する
-        GL.BlendFunc(BlendingFactor.SrcAlpha,
-                     BlendingFactor.OneMinusSrcAlpha)
+        GL.BlendFunc(BlendingFactorSrc.SrcAlpha,
+                     BlendingFactorDest.OneMinusSrcAlpha)
 
     End Sub
 
@@ -1493,7 +1493,7 @@ Public Class ClassOpenGL
 
         ' 文字列をテクスチャに描画する
         Dim bmp As Bitmap = My.Resources.Text
-        Dim graphics As Graphics = System.Drawing.Graphics.FromImage(bmp)
+        Dim graphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp)
         Dim font As New Font("Meiryo UI", FontSize)
 
         graphics.DrawString(str, font, Brushes.Red, 0, 0)
@@ -1588,12 +1588,12 @@ Public Class ClassOpenGL
     Private Function CreateTextTexture_A(text As String, font As Font, textColor As Color, ByRef width As Integer, ByRef height As Integer) As Integer
         ' Create a bitmap with the text
         Dim tempBitmap As New Bitmap(1, 1)
-        Dim tempGraphics As Graphics = System.Drawing.Graphics.FromImage(tempBitmap)
+        Dim tempGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(tempBitmap)
         Dim textSize As SizeF = tempGraphics.MeasureString(text, font)
         width = CInt(textSize.Width)
         height = CInt(textSize.Height)
         Dim bitmap As New Bitmap(tempBitmap, New Size(width, height))
-        Dim graphics As Graphics = Graphics.FromImage(bitmap)
+        Dim graphics As System.Drawing.Graphics = Graphics.FromImage(bitmap)
         graphics.Clear(Color.Transparent) ' Clear the background to transparent
         graphics.DrawString(text, font, New SolidBrush(textColor), PointF.Empty)
 
@@ -1709,7 +1709,7 @@ Public Class ClassOpenGL
     Private Function CreateTextTexture(text As String, font As Font, textColor As Color, ByRef width As Integer, ByRef height As Integer) As Integer
         ' Create a bitmap with the text
         Dim tempBitmap As New Bitmap(1, 1)
-        Dim tempGraphics As Graphics = System.Drawing.Graphics.FromImage(tempBitmap)
+        Dim tempGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(tempBitmap)
         Dim textSize As SizeF = tempGraphics.MeasureString(text, font)
         ' CInt rounds to the nearest integer, halves to even.
         width = CInt(textSize.Width)
@@ -1717,7 +1717,7 @@ Public Class ClassOpenGL
         Console.WriteLine($"テキストサイズ: Width = {width}, Height = {height}")
 
         Dim bitmap As New Bitmap(tempBitmap, New Size(width, height))
-        Dim graphics As Graphics = Graphics.FromImage(bitmap)
+        Dim graphics As System.Drawing.Graphics = Graphics.FromImage(bitmap)
         graphics.Clear(Color.Transparent) ' Clear the background to transparent
         graphics.DrawString(text, font, New SolidBrush(textColor), PointF.Empty)
 
@@ -1852,13 +1852,13 @@ Public Class ClassOpenGL
 
         ' Create a bitmap with the text
         Dim tempBitmap As New Bitmap(1, 1)
-        Dim tempGraphics As Graphics = System.Drawing.Graphics.FromImage(tempBitmap)
+        Dim tempGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(tempBitmap)
         Dim textSize As SizeF = tempGraphics.MeasureString(Text, font)
         width = CInt(textSize.Width)
         height = CInt(textSize.Height)
 
         Dim bitmap As New Bitmap(tempBitmap, New Size(width, height))
-        Dim graphics As Graphics = Graphics.FromImage(bitmap)
+        Dim graphics As System.Drawing.Graphics = Graphics.FromImage(bitmap)
         graphics.Clear(Color.Transparent) ' Clear the background to transparent
         graphics.DrawString(Text, font, New SolidBrush(color), PointF.Empty)
 
@@ -1899,7 +1899,7 @@ Public Class ClassOpenGL
         Dim rotationMatrix As New Matrix3(modelViewMatrix.M11, modelViewMatrix.M12, modelViewMatrix.M13, modelViewMatrix.M21, modelViewMatrix.M22, modelViewMatrix.M23, modelViewMatrix.M31, modelViewMatrix.M32, modelViewMatrix.M33)
 
         ' Apply combined transformations to the vertex position
-        Dim new_position As Vector4 = Vector4.Transform(New Vector4(Vector3.Transform(position, rotationMatrix), 1.0F), combinedMatrix)
+        Dim new_position As Vector4 = Vector4.Transform(New Vector4(Vector3.TransformVector(position, modelViewMatrix), 1.0F), combinedMatrix)
 
         ' Perspective division エラー対応　20231125
         If Math.Abs(new_position.W) >= 0.00001 Then

@@ -276,7 +276,7 @@ Public Class OGLmain
 	Private Function StrInput(FileNo As Integer) As String
 		Dim sRead As String = ""
 
-		Input(FileNo, sRead)
+		FileSystem.Input(FileNo, sRead)
 		Return sRead
 	End Function
 
@@ -374,7 +374,7 @@ Public Class OGLmain
 		End If
 	End Sub
 
-	Private Sub frmEnterNext_KeyPress(sender As Object, e As KeyPressEventArgs) Handles Me.KeyPress
+	Private Sub frmEnterNext_KeyPress(sender As Object, e As System.Windows.Forms.KeyPressEventArgs) Handles Me.KeyPress
 		'備考:-------------------------------------------------------------------------------
 		If (e.KeyChar = ControlChars.Cr) Then
 			' Marks the carriage return handled so the focused control does not receive the Enter
