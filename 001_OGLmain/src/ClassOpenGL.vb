@@ -1895,8 +1895,7 @@ Public Class ClassOpenGL
         Dim PP As Matrix4 = modelViewMatrix * projectionMatrix
         Dim combinedMatrix As Matrix4 = translationMatrix * scalingMatrix * inverseTranslationMatrix * PP
 
-        ' 回転行列を適用するための行列を作成する
-        Dim rotationMatrix As New Matrix3(modelViewMatrix.M11, modelViewMatrix.M12, modelViewMatrix.M13, modelViewMatrix.M21, modelViewMatrix.M22, modelViewMatrix.M23, modelViewMatrix.M31, modelViewMatrix.M32, modelViewMatrix.M33)
+        ' 回転行列を適用する: TransformVector uses the upper 3×3 (rotation) of modelViewMatrix only
 
         ' Apply combined transformations to the vertex position
         Dim new_position As Vector4 = Vector4.Transform(New Vector4(Vector3.TransformVector(position, modelViewMatrix), 1.0F), combinedMatrix)
