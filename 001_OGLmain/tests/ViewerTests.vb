@@ -4,8 +4,8 @@ Imports OpenTK
 Imports OpenTK.Graphics.OpenGL
 
 ''' <summary>
-''' The viewer's jobs on forms that are shown. Every test makes its own forms and GL context on its
-''' own thread, so the tests of this class run one after another.
+''' The viewer's jobs on forms that are shown. Each test makes its own forms, and so its own GL
+''' context, on the thread it runs on; the tests of one class run one after another.
 ''' </summary>
 Public Class ViewerTests
 
