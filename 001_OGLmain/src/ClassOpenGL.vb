@@ -2148,6 +2148,8 @@ Public Class ClassOpenGL
         '軸線描画
         glDrawAxes()
 
+        GL.PopMatrix()
+
     End Sub
 
     ''' <summary>

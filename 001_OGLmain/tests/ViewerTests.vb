@@ -99,7 +99,8 @@ Public Class ViewerTests
             Dim panned = Pixels(Grab(glc))
             Assert.False(panned.SequenceEqual(zoomed), "left drag pans")
 
-            Drag(glc, MouseButtons.Right, 60, 30)
+            ' Painted at each of 48 small steps: more paints than the modelview stack holds.
+            Drag(glc, MouseButtons.Right, 60, 30, 48)
             Assert.False(Pixels(Grab(glc)).SequenceEqual(panned), "right drag orbits")
 
             Invoke(glc, "OnMouseDown", New MouseEventArgs(MouseButtons.Middle, 1, 400, 300, 0))
@@ -200,9 +201,12 @@ Public Class ViewerTests
         Return n
     End Function
 
-    Private Shared Sub Drag(glc As GLControl, button As MouseButtons, dx As Integer, dy As Integer)
+    Private Shared Sub Drag(glc As GLControl, button As MouseButtons, dx As Integer, dy As Integer, Optional steps As Integer = 1)
         Invoke(glc, "OnMouseDown", New MouseEventArgs(button, 1, 300, 300, 0))
-        Invoke(glc, "OnMouseMove", New MouseEventArgs(button, 0, 300 + dx, 300 + dy, 0))
+        For i = 1 To steps
+            Invoke(glc, "OnMouseMove", New MouseEventArgs(button, 0, 300 + dx * i \ steps, 300 + dy * i \ steps, 0))
+            glc.Refresh()
+        Next
         Invoke(glc, "OnMouseUp", New MouseEventArgs(button, 1, 300 + dx, 300 + dy, 0))
     End Sub
 
