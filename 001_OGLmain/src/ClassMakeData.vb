@@ -80,7 +80,7 @@ Public Class ClassMakeData
             End If
 
             '少し幅を拡張
-            Dim kakutyou As Double = Math.Abs(Xmax - Xmin) / 20.0
+            Dim kakutyou As Double = Math.Max(Math.Abs(Xmax - Xmin), Math.Abs(Ymax - Ymin)) / 20.0
             Xmin = Xmin - kakutyou : Xmax = Xmax + kakutyou
             Ymin = Ymin - kakutyou : Ymax = Ymax + kakutyou
             Zmin = Zmin - kakutyou : Zmax = Zmax + kakutyou

@@ -125,11 +125,16 @@ Public Class ClassOpenGL
     End Property
 
     Public Function CheckBeyondVisibleRange(min As Vector3, max As Vector3) As Boolean
-        ' True when any stored bound is below the matching argument bound, so a larger maximum, or
-        ' a minimum raised above the stored one, triggers a reset.
-        Dim ResultX01 As Boolean = (Gmin.X - min.X) < 0
-        Dim ResultY01 As Boolean = (Gmin.Y - min.Y) < 0
-        Dim ResultZ01 As Boolean = (Gmin.Z - min.Z) < 0
+        ' True when the argument bounds reach past the stored ones, so a larger maximum, or a
+        ' minimum lowered below the stored one, triggers a reset.
+        If OGLcommon.SafranInput.AnaType = 3 Then
+            ' The stored bounds hold model Z as Y and model Y as Z, as SetRange stores them.
+            min = New Vector3(min.X, min.Z, min.Y)
+            max = New Vector3(max.X, max.Z, max.Y)
+        End If
+        Dim ResultX01 As Boolean = (min.X - Gmin.X) < 0
+        Dim ResultY01 As Boolean = (min.Y - Gmin.Y) < 0
+        Dim ResultZ01 As Boolean = (min.Z - Gmin.Z) < 0
         Dim ResultX02 As Boolean = (Gmax.X - max.X) < 0
         Dim ResultY02 As Boolean = (Gmax.Y - max.Y) < 0
         Dim ResultZ02 As Boolean = (Gmax.Z - max.Z) < 0
@@ -315,7 +320,7 @@ Public Class ClassOpenGL
                 Exit For
             End If
         Next
-        If rm >= 0 Then Panel1.Controls.RemoveAt(rm)
+        If rm >= 0 Then Panel1.Controls(rm).Dispose()
 
         glWidth = Panel1.Width
         glHeight = Panel1.Height
@@ -369,6 +374,9 @@ Public Class ClassOpenGL
         If OpenGLFlag = True Then
             OpenGLFlag = False
             OpenPanel.Controls.Clear()
+            glControl.Dispose()
+            RemoveHandler OpenForm.ResizeEnd, AddressOf Me.glControl_Resize
+            RemoveHandler OpenForm.Activated, AddressOf Me.glControl_Activated
         End If
     End Sub
 
@@ -531,15 +539,14 @@ Public Class ClassOpenGL
     End Sub
 
     ''' <summary>
-    ''' Frames the model from +Z. X0, Y0 and Z0 are half of each span, which is the centre only when
-    ''' the minimum bound is 0. Example: Gmin 0 and Gmax (2000, 1000, 600) put the eye at (1000,
-    ''' 500, eyeDist) and aim it at (1000, 500, -300).
+    ''' Frames the model from +Z. X0, Y0 and Z0 are the centre of the bounds. Example: Gmin 0 and
+    ''' Gmax (2000, 1000, 600) put the eye at (1000, 500, eyeDist) and aim it at (1000, 500, -300).
     ''' </summary>
     Private Sub SetInitSight()
 
-        Dim X0 As Single = (Gmax.X - Gmin.X) / 2.0
-        Dim Y0 As Single = (Gmax.Y - Gmin.Y) / 2.0
-        Dim Z0 As Single = (Gmax.Z - Gmin.Z) / 2.0
+        Dim X0 As Single = (Gmax.X + Gmin.X) / 2.0
+        Dim Y0 As Single = (Gmax.Y + Gmin.Y) / 2.0
+        Dim Z0 As Single = (Gmax.Z + Gmin.Z) / 2.0
 
         ' The Eye setters round to two decimals, so the camera starts at the rounded values.
         EyeX = X0
@@ -2364,8 +2371,8 @@ Public Class ClassOpenGL
             Dim Dz As Integer = CInt(e.Y) - CInt(mouseLastY)
             ' Rotate 
 
-            Dim center As OpenTK.Vector3 = cameraTarget - cameraMovingDifference
-            Dim eye As OpenTK.Vector3 = cameraPosition
+            Dim center As OpenTK.Vector3 = cameraTargetMouse - cameraMovingDifference
+            Dim eye As OpenTK.Vector3 = cameraPositionMouse
 
             Dim speed As Single = 0.5F
 
@@ -2373,10 +2380,9 @@ Public Class ClassOpenGL
             Dim azimuthAngle As Single = speed * Dy
 
             Dim axis0 As OpenTK.Vector3 = OpenTK.Vector3.UnitY
-            ' cameraPosition, cameraTarget and cameraUp are the copies taken in SetSight at the
-            ' last paint, not the pending *Mouse values. Several moves between two paints
-            ' therefore all rotate from the same start.
-            Dim axis1 As OpenTK.Vector3 = Vector3.Cross(center - eye, cameraUp)
+            ' The pending *Mouse values, not the copies taken in SetSight at the last paint, so
+            ' several moves between two paints each rotate on from the one before.
+            Dim axis1 As OpenTK.Vector3 = Vector3.Cross(center - eye, cameraUpMouse)
             Dim elevationAxis As Vector3 = axis1.Normalized()
             Dim azimuthAxis As Vector3 = axis0
 
@@ -2391,7 +2397,7 @@ Public Class ClassOpenGL
             cameraPositionMouse = Vector3.TransformPosition((eye - center), rotationMatrix) + center
             ' The matrix holds rotation only, so TransformPosition turns the up vector without
             ' moving it.
-            cameraUpMouse = Vector3.TransformPosition(cameraUp, rotationMatrix)
+            cameraUpMouse = Vector3.TransformPosition(cameraUpMouse, rotationMatrix)
             cameraTargetMouse = CType(center, Vector3)
 
             ' Rebuilds the pan offset from the total drag distance in the new camera frame and

@@ -147,11 +147,7 @@ Public Class ClassSafran
         Public Tmpload As New List(Of ClsTmpLoad)
         Public Dispload As New List(Of ClsDispLoad)
         Public Spring As New List(Of ClsJointSpring)
-        ''' <summary>
-        ''' The element type of this list is ClsJointSpring, so entries carry Kx, Ky and Kth rather
-        ''' than RamdI and RamdJ.
-        ''' </summary>
-        Public Rigid As New List(Of ClsJointSpring)
+        Public Rigid As New List(Of ClsRigid)
         Public FrameBai As New List(Of ClsFrameBai)
         Public RigidFloorNode As New List(Of ClsRigidFloorNode)
     End Class

@@ -108,6 +108,7 @@ Public Class OGLmain
 				ClassMakeData.MakeModelData(ModelMin, ModelMax)
 
 				gl.InitOpenGL(Me, Me.Panel1, ModelMin, ModelMax, DockStyle.None)
+				gl.SetRange(ModelMin, ModelMax)
 			End If
 		End If
 
@@ -123,6 +124,7 @@ Public Class OGLmain
 			ClassMakeData.MakeModelData(ModelMin, ModelMax)
 
 			gl.InitOpenGL(Me, pnl, ModelMin, ModelMax, DockStyle.None)
+			gl.SetRange(ModelMin, ModelMax)
 		End If
 
 	End Sub
@@ -147,8 +149,8 @@ Public Class OGLmain
 	End Sub
 
 	''' <summary>
-	''' Returns -1 if the file cannot be opened, otherwise 0 after reading to end of file. Records
-	''' are appended to the lists in SafranInput, and nothing here clears them first.
+	''' Returns -1 if the file cannot be opened or read, otherwise 0 after reading to end of file.
+	''' Once the file is open, its records replace those held in SafranInput's lists.
 	''' </summary>
 	Private Function ReadSafranInputData(FilePath) As Integer
 		Dim sAry() As String 'データ分解
@@ -164,6 +166,11 @@ Public Class OGLmain
 			Return -1
 		End Try
 
+		SafranInput.Node.Clear()
+		SafranInput.Elem.Clear()
+		SafranInput.Sect.Clear()
+
+		Try
 		Do
 			sRead = LineInput(FileNo)
 
@@ -255,11 +262,11 @@ Public Class OGLmain
 					Sect.Phi = Val(sAry(6))
 					Sect.E = Val(sAry(7))
 					Sect.G = Val(sAry(8))
-					' Wood section and grade names are read only when the line has more than nine
-					' fields.
+					' The wood section name is read only when the line has more than nine fields,
+					' and the grade name only when it has more than ten.
 					If sAry.Count > 9 Then
 						Sect.WoodSectName = sAry(9)
-						Sect.WoodGradeName = sAry(10)
+						If sAry.Count > 10 Then Sect.WoodGradeName = sAry(10)
 					End If
 					SafranInput.Sect.Add(Sect)
 				Loop
@@ -267,6 +274,11 @@ Public Class OGLmain
 			End If
 
 		Loop Until EOF(FileNo) = True
+		Catch ex As Exception
+			' An empty file, a block cut off by the end of the file or a line with too few fields.
+			FileClose(FileNo)
+			Return -1
+		End Try
 
 		FileClose(FileNo)
 
@@ -294,8 +306,7 @@ Public Class OGLmain
 		'備考:-
 		'-------------------------------------------------------------------------------
 		Dim c As Control
-		' Only controls directly in CtrlColl are visited, so controls inside Panel1 get no
-		' handlers from this loop.
+		' Controls inside a container, such as Panel1, are visited through its own collection.
 		For Each c In CtrlColl
 			If TypeOf c Is TextBox Then
 				With CType(c, TextBox)
@@ -314,6 +325,8 @@ Public Class OGLmain
 					AddHandler .CheckedChanged, AddressOf CtrlCheckedChanged
 				End With
 
+			ElseIf c.HasChildren Then
+				Me.SetEvent(c.Controls)
 			End If
 		Next
 	End Sub
@@ -359,7 +372,7 @@ Public Class OGLmain
 		'-------------------------------------------------------------------------------
 		If frmLoadingFlag Then Return
 
-		If TypeOf sender Is RadioButton Then
+		If TypeOf sender Is RadioButton OrElse TypeOf sender Is CheckBox Then
 			'データ変更
 			ModelDataChangeFlag = True
 		End If

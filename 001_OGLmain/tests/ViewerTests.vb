@@ -53,9 +53,9 @@ Public Class ViewerTests
                 Assert.Equal({"W105x150", "E95-F315"}, {.Sect(4).WoodSectName, .Sect(4).WoodGradeName})
             End With
 
-            ' x 0 to 4000 and y 0 to 4500, padded on every axis by 1/20 of the x span.
+            ' x 0 to 4000 and y 0 to 4500, padded on every axis by 1/20 of the larger span.
             With OGLcommon.ModelData
-                Assert.Equal({-200.0, -200.0, -200.0, 4200.0, 4700.0, 200.0}, {.Xmin, .Ymin, .Zmin, .Xmax, .Ymax, .Zmax})
+                Assert.Equal({-225.0, -225.0, -225.0, 4225.0, 4725.0, 225.0}, {.Xmin, .Ymin, .Zmin, .Xmax, .Ymax, .Zmax})
                 Assert.Equal(ClassSections.DB_Shape.Kanagata2, CType(.Elem(2).Sect.TypeNo, ClassSections.DB_Shape))
             End With
 
@@ -72,7 +72,20 @@ Public Class ViewerTests
     End Sub
 
     <Fact>
-    Public Sub ShowModel_WithAPathThatCannotBeOpened_ChangesNothing()
+    Public Sub ShowModel_ASecondFileReplacesTheFirstAndIsBroughtIntoView()
+        Using viewer = NewViewer()
+            viewer.ShowModel(FramePath, viewer.Panel1)
+            viewer.ShowModel(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "column.Inp"), viewer.Panel1)
+
+            Assert.Equal({1, 2}, OGLcommon.SafranInput.Node.Select(Function(n) n.No))
+            Dim shot = Pixels(Grab(GLControlIn(viewer.Panel1)))
+            Assert.Equal(0, Count(shot, Color.DarkMagenta))
+            Assert.True(Count(shot, Color.FromArgb(139, 0, 0)) > 500, "the column's box")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShowModel_WithAFileThatCannotBeOpenedOrRead_ShowsNothing()
         Using viewer = NewViewer()
             Dim model = OGLcommon.ModelData
 
@@ -81,6 +94,18 @@ Public Class ViewerTests
             Assert.Same(model, OGLcommon.ModelData)
             Assert.Empty(OGLcommon.SafranInput.Node)
             Assert.Empty(viewer.Panel1.Controls.OfType(Of GLControl)())
+
+            ' The section block runs into the end of the file without its closing 0.
+            Dim cut = IO.Path.GetTempFileName()
+            Dim lines = IO.File.ReadAllLines(FramePath)
+            IO.File.WriteAllLines(cut, lines.Take(lines.Length - 1))
+            viewer.ShowModel(cut, viewer.Panel1)
+
+            Assert.Same(model, OGLcommon.ModelData)
+            Assert.Empty(viewer.Panel1.Controls.OfType(Of GLControl)())
+            ' Closed again: nothing else holds it.
+            IO.File.Open(cut, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Dispose()
+            IO.File.Delete(cut)
         End Using
     End Sub
 
@@ -135,6 +160,37 @@ Public Class ViewerTests
             OGLcommon.SafranInput.Elem.RemoveAll(Function(e) e.SectNo = 10)
             viewer.ModelReDraw(pnl)
             Assert.Equal(0, Count(Pixels(Grab(glc)), Color.DarkMagenta))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SetRange_FitsTheViewOnlyToBoundsReachingPastTheStoredOnes_ZUpToo()
+        Using host As New Form, pnl As New Panel With {.Dock = DockStyle.Fill}
+            host.Controls.Add(pnl)
+            host.Show()
+            Application.DoEvents()
+            Dim view As New ClassOpenGL
+            view.InitOpenGL(host, pnl, New Vector3(0, 0, 0), New Vector3(1000, 1000, 1000))
+            Assert.Equal(500.0F, view.EyeX)
+
+            ' A lowered minimum reaches past the stored bounds: the view is fitted to the new ones.
+            view.SetRange(New Vector3(-1000, 0, 0), New Vector3(1000, 1000, 1000))
+            Assert.Equal(0.0F, view.EyeX)
+            ' A raised minimum lies inside the stored bounds: the view is kept.
+            view.SetRange(New Vector3(500, 0, 0), New Vector3(1000, 1000, 1000))
+            Assert.Equal(0.0F, view.EyeX)
+
+            ' Z-up: model Z is the vertical, stored as Y. A lower model fits inside.
+            OGLcommon.SafranInput.AnaType = 3
+            Try
+                Dim zUp As New ClassOpenGL
+                zUp.InitOpenGL(host, pnl, New Vector3(0, 0, 0), New Vector3(1000, 0, 3000))
+                zUp.SetRange(New Vector3(0, 0, 0), New Vector3(1000, 0, 2000))
+                Assert.Equal(1500.0F, zUp.EyeY)
+                Assert.Single(pnl.Controls.OfType(Of GLControl)())
+            Finally
+                OGLcommon.SafranInput.AnaType = 0
+            End Try
         End Using
     End Sub
 
