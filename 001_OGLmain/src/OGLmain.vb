@@ -276,11 +276,10 @@ Public Class OGLmain
 		Loop Until EOF(FileNo) = True
 		Catch ex As Exception
 			' An empty file, a block cut off by the end of the file or a line with too few fields.
-			FileClose(FileNo)
 			Return -1
+		Finally
+			FileClose(FileNo)
 		End Try
-
-		FileClose(FileNo)
 
 		Return 0
 	End Function
