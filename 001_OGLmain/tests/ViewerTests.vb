@@ -141,11 +141,8 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub HostCalls_ShowTheModelInTheHostsPanel_ResetTheView_AndRedrawFromTheDataHeld()
-        Using host As New Form With {.ClientSize = New Size(640, 480)}, viewer = NewViewer()
-            Dim pnl As New Panel With {.Dock = DockStyle.Fill}
-            host.Controls.Add(pnl)
-            host.Show()
-            Application.DoEvents()
+        Using host = ShownHost(), viewer = NewViewer()
+            Dim pnl = CType(host.Controls(0), Panel)
 
             viewer.ShowModel(FramePath, pnl)
             Dim glc = GLControlIn(pnl)
@@ -165,10 +162,8 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub SetRange_FitsTheViewOnlyToBoundsReachingPastTheStoredOnes_ZUpToo()
-        Using host As New Form, pnl As New Panel With {.Dock = DockStyle.Fill}
-            host.Controls.Add(pnl)
-            host.Show()
-            Application.DoEvents()
+        Using host = ShownHost()
+            Dim pnl = CType(host.Controls(0), Panel)
             Dim view As New ClassOpenGL
             view.InitOpenGL(host, pnl, New Vector3(0, 0, 0), New Vector3(1000, 1000, 1000))
             Assert.Equal(500.0F, view.EyeX)
@@ -196,10 +191,8 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub DrawText_old_DrawsTheLabelOnTheTextBitmap()
-        Using host As New Form, pnl As New Panel With {.Dock = DockStyle.Fill}
-            host.Controls.Add(pnl)
-            host.Show()
-            Application.DoEvents()
+        Using host = ShownHost()
+            Dim pnl = CType(host.Controls(0), Panel)
             Dim view As New ClassOpenGL
             view.InitOpenGL(host, pnl, New Vector3(0, 0, 0), New Vector3(1000, 1000, 1000))
 
@@ -228,6 +221,15 @@ Public Class ViewerTests
         viewer.Show()
         Application.DoEvents()
         Return viewer
+    End Function
+
+    ''' <summary>A shown form filled by a panel, as a host program hands the viewer one.</summary>
+    Private Shared Function ShownHost() As Form
+        Dim host As New Form With {.ClientSize = New Size(640, 480)}
+        host.Controls.Add(New Panel With {.Dock = DockStyle.Fill})
+        host.Show()
+        Application.DoEvents()
+        Return host
     End Function
 
     Private Shared Function GLControlIn(pnl As Panel) As GLControl
