@@ -595,11 +595,11 @@ Public Class ClassOpenGL
 
     Private Sub ViewSettingInit()
 
-        X = CDbl(0)
-        Y = CDbl(0)
-        Z = CDbl(0)
-        RotateX = CDbl(0)
-        RotateY = CDbl(0)
+        X = 0
+        Y = 0
+        Z = 0
+        RotateX = 0
+        RotateY = 0
         EyeZ = eyeDist
         RotateScaleInfos.Clear()
 
@@ -1491,7 +1491,7 @@ Public Class ClassOpenGL
         Dim vec As New OpenTK.Vector3(EyeX, EyeY, EyeZ)
         Dim txt2 As OpenTK.Vector3 = OpenTK.Vector3.Normalize(vec)
 
-        If txt2.X <> CSng(0) Then
+        If txt2.X <> 0 Then
             Debugger.Break()
         End If
 
@@ -2336,8 +2336,8 @@ Public Class ClassOpenGL
         If OpenGLFlag = False Then Exit Sub
 
         If e.Button = System.Windows.Forms.MouseButtons.Left Then
-            Dim dx As Single = CSng(mouseLastX - e.X)
-            Dim dy As Single = CSng(mouseLastY - e.Y)
+            Dim dx As Single = mouseLastX - e.X
+            Dim dy As Single = mouseLastY - e.Y
 
 
             ' The same zoom level damps panning, so one pixel of drag moves the camera less the
@@ -2367,8 +2367,8 @@ Public Class ClassOpenGL
 
         ElseIf e.Button = System.Windows.Forms.MouseButtons.Right Then
 
-            Dim Dy As Integer = CInt(e.X) - CInt(mouseLastX)
-            Dim Dz As Integer = CInt(e.Y) - CInt(mouseLastY)
+            Dim Dy As Integer = e.X - mouseLastX
+            Dim Dz As Integer = e.Y - mouseLastY
             ' Rotate 
 
             Dim center As OpenTK.Vector3 = cameraTargetMouse - cameraMovingDifference
@@ -2398,7 +2398,7 @@ Public Class ClassOpenGL
             ' The matrix holds rotation only, so TransformPosition turns the up vector without
             ' moving it.
             cameraUpMouse = Vector3.TransformPosition(cameraUpMouse, rotationMatrix)
-            cameraTargetMouse = CType(center, Vector3)
+            cameraTargetMouse = center
 
             ' Rebuilds the pan offset from the total drag distance in the new camera frame and
             ' adds it to the target again.
