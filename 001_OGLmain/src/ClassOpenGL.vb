@@ -846,9 +846,6 @@ Public Class ClassOpenGL
         Dim x2 As Double = Ep.X
         Dim y2 As Double = Ep.Y
         Dim z2 As Double = Ep.Z
-        Dim jkB As Double = B
-        Dim jkD As Double = D
-        Dim L As Double = Sp.DistanceTo(Ep)
         Dim dx As Double = (x2 - x1)
         Dim dy As Double = (y2 - y1)
         Dim dz As Double = (z2 - z1)
@@ -903,14 +900,8 @@ Public Class ClassOpenGL
 
         End If
 
-        Dim xLx2 As Double = dx / length
-        Dim yLx2 As Double = dy / length
-        Dim zLx2 As Double = dz / length
-
-        Dim rotationMatrix0 As Double(,) = rotationMatrix
-        Dim W2 As Double = jkB / 2
-        Dim W3 As Double = jkD / 2
-        Dim L2 As Double = L / 2
+        Dim W2 As Double = B / 2
+        Dim W3 As Double = D / 2
 
         Dim tupleList(3) As Tuple(Of Double, Double, Double)
         Dim tupleListB(3) As Tuple(Of Double, Double, Double)
@@ -942,7 +933,7 @@ Public Class ClassOpenGL
             vector(2, 0) = w0
 
             ' Apply matrix rotation
-            vector = MultiplyMatrices(rotationMatrix0, vector)
+            vector = MultiplyMatrices(rotationMatrix, vector)
 
             Dim tuple As Tuple(Of Double, Double, Double) = New Tuple(Of Double, Double, Double)(x1 + vector(0, 0), y1 + vector(1, 0), z1 + vector(2, 0))
             tupleList(n) = tuple
@@ -1224,7 +1215,6 @@ Public Class ClassOpenGL
         Dim u As ClassFunction3D.Point3D = (Ep - Sp).Normalize()
         Dim w As New ClassFunction3D.Point3D(0, 0, 1)
         Dim v As ClassFunction3D.Point3D = u.Rotate(w, Bv)
-        Dim Z0 As ClassFunction3D.Point3D = New ClassFunction3D.Point3D(0, 0, 1)
         Dim RaiS As Double = D / 2
         Dim RaiU As Double = D / 2 - tw
         Dim VecS(18) As ClassFunction3D.Point3D
@@ -1306,7 +1296,6 @@ Public Class ClassOpenGL
             Y_vector = jk.Rotate(Z_vector, -beta)
         End If
 
-        Dim jox As New ClassFunction3D.Point3D(0, 0, 1)
         Dim CtoU As Double = H / 2 - Tf / 2
 
         If Deg = 0 Then
@@ -1376,8 +1365,6 @@ Public Class ClassOpenGL
         ElseIf Y_vector.Y = 0 And Y_vector.X < 0 Then
             Y_vector = jk.Rotate(Z_vector, -beta)
         End If
-
-        Dim jox As New ClassFunction3D.Point3D(0, 0, 1)
 
         ' A >= B になるように入れ替え
         Dim tmp As Double
@@ -1851,8 +1838,7 @@ Public Class ClassOpenGL
         Point.Y = y1
         Point.Z = z1
 
-        Dim ppp As New Vector2
-        ppp = Convert3DTo2D(Point)
+        Dim screenPoint As Vector2 = Convert3DTo2D(Point)
 
         Dim font As New Font("Meiryo UI", 10)
         Dim color As Color = Color.Red
@@ -1874,10 +1860,10 @@ Public Class ClassOpenGL
         OGLmain.PictureBox1.Width = width
         OGLmain.PictureBox1.Height = height
         OGLmain.PictureBox1.Image = bitmap
-        OGLmain.PictureBox1.Left = CInt(ppp.X)
-        OGLmain.PictureBox1.Top = CInt(ppp.Y)
+        OGLmain.PictureBox1.Left = CInt(screenPoint.X)
+        OGLmain.PictureBox1.Top = CInt(screenPoint.Y)
 
-        Console.WriteLine("X=" + ppp.X.ToString + ",   Y=" + ppp.Y.ToString)
+        Console.WriteLine("X=" + screenPoint.X.ToString + ",   Y=" + screenPoint.Y.ToString)
 
         OGLmain.PictureBox1.Visible = True
         OGLmain.PictureBox1.Refresh()
@@ -1923,7 +1909,7 @@ Public Class ClassOpenGL
         End If
 
         Console.WriteLine("X=" + result.X.ToString + ",  Y=" + result.Y.ToString)
-        Return New Vector2(result.X, result.Y)
+        Return result
     End Function
 
 
@@ -1970,13 +1956,13 @@ Public Class ClassOpenGL
         ' Transform the NDC position to 2D space using the orthographic projection matrix
         ndcPosition = Vector4.Transform(ndcPosition, orthoMatrix)
 
-        Dim xxx As Double = ndcPosition.X
-        Dim yyy As Double = glControl.Height + ndcPosition.Y
+        Dim screenX As Double = ndcPosition.X
+        Dim screenY As Double = glControl.Height + ndcPosition.Y
 
-        Console.WriteLine("X=" + xxx.ToString + ",  Y=" + yyy.ToString)
+        Console.WriteLine("X=" + screenX.ToString + ",  Y=" + screenY.ToString)
 
         GL.PopMatrix()
-        Return New Vector2(CSng(xxx), CSng(yyy))
+        Return New Vector2(CSng(screenX), CSng(screenY))
 
     End Function
 
@@ -2288,7 +2274,7 @@ Public Class ClassOpenGL
 #End Region
 
 
-#Region "Mause Operation"
+#Region "Mouse Operation"
 
 
     Private Sub glControl_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
