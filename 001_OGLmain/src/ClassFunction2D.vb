@@ -101,32 +101,32 @@ Public Class ClassFunction2D
             Dim BaseV1 As Double = GetLength()
             Dim BaseV2 As Double = V2.GetLength()
             ' Returns 0 early only when both vectors are shorter than 1 µm. If only one is zero,
-            ' it normalises to (0,0), so Game and Cross are both 0 and the result is still 0.
+            ' it normalises to (0,0), so Dot and Cross are both 0 and the result is still 0.
             If BaseV1 <= deltL And BaseV2 <= deltL Then
                 Return 0
             End If
 
-            Dim Game As Double
+            Dim Dot As Double
             Dim Theta As Double
             Dim Cross As Double
 
             Dim N As Point2D = Normalize()
             Dim NN As Point2D = V2.Normalize()
-            Game = N.X * NN.X + N.Y * NN.Y
+            Dot = N.X * NN.X + N.Y * NN.Y
             Cross = N.X * NN.Y - N.Y * NN.X
 
             ' A nearly zero dot product is treated as perpendicular, so Atan never divides by a
-            ' tiny Game.
-            If Math.Abs(Game) <= 0.0001 Then
-                Theta = Math.Sign(Cross) * 3.141592654 / 2
+            ' tiny Dot.
+            If Math.Abs(Dot) <= 0.0001 Then
+                Theta = Math.Sign(Cross) * Math.PI / 2
             Else
-                Theta = Math.Atan(Cross / Game)
+                Theta = Math.Atan(Cross / Dot)
             End If
-            ' Both branches add π, so any Game < 0 moves the Atan result into the left half-plane.
-            If Cross <= 0 And Game < 0 Then
-                Theta = Theta + 3.141592654
-            ElseIf Cross >= 0 And Game < 0 Then
-                Theta = Theta + 3.141592654
+            ' Both branches add π, so any Dot < 0 moves the Atan result into the left half-plane.
+            If Cross <= 0 And Dot < 0 Then
+                Theta = Theta + Math.PI
+            ElseIf Cross >= 0 And Dot < 0 Then
+                Theta = Theta + Math.PI
             End If
             Return Theta
         End Function

@@ -148,8 +148,7 @@ Public Class ClassFunction3D
             M.Y = X * (n.X * n.Y * (1 - CosR) + n.Z * SinR) + Y * (n.Y * n.Y * (1 - CosR) + CosR) + Z * (n.Z * n.Y * (1 - CosR) - n.X * SinR)
             M.Z = X * (n.X * n.Z * (1 - CosR) - n.Y * SinR) + Y * (n.Y * n.Z * (1 - CosR) + n.X * SinR) + Z * (n.Z * n.Z * (1 - CosR) + CosR)
             '端数処理
-            M = M.Round()
-            Return New Point3D(M.X, M.Y, M.Z)
+            Return M.Round()
         End Function
 
         ''' <summary>
